@@ -636,7 +636,7 @@ Module modMain
                                         "LabtechRemoteAgentAutoInstall_RASMANCS",
                                         "LTSVC_RASAPI32",
                                         "LTSVC_RASMANCS",
-                                        "LTvcMon_RASAPI32",
+                                        "LTSvcMon_RASAPI32",
                                         "LTSvcMon_RASMANCS"
                                        }
                     RemoveSubKeyTrees(tracingRegKey, keysToRemove)

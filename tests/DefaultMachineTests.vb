@@ -18,7 +18,7 @@ Public Class DefaultMachine
         "SYSTEM\CurrentControlSet\Control\SafeBoot\Network\tvnserver", "SOFTWARE\Microsoft\Windows\CurrentVersion\Run\LabTech Tray Icon",
         "SOFTWARE\Sysinternals", "SOFTWARE\Wow6432Node\Sysinternals", "SOFTWARE\UltraVNC", "SOFTWARE\ORL",
         Tracing & "LabtechRemoteAgentAutoInstall_RASAPI32", Tracing & "LabtechRemoteAgentAutoInstall_RASMANCS", Tracing & "LTSVC_RASAPI32",
-        Tracing & "LTSVC_RASMANCS", Tracing & "LTSvcMon_RASMANCS"}
+        Tracing & "LTSVC_RASMANCS", Tracing & "LTSvcMon_RASAPI32", Tracing & "LTSvcMon_RASMANCS"}
 
     Public Sub New()
         For Each f In {"LTSVC.exe", "wodVpn.dll", "Plugins\plugin.dll"}
