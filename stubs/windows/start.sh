@@ -20,5 +20,5 @@ export windir=$win Windir=$win WINDIR=$win SystemDrive=$root \
   ProgramData=$root/ProgramData programdata=$root/ProgramData \
   ALLUSERSPROFILE=$root/ProgramData allusersprofile=$root/ProgramData \
   ProgramFiles="$root/Program Files" PATH="$win/System32:$PATH" \
-  TEMP="$win/Temp" MONO_IOMAP=all MONO_REGISTRY_PATH=$root/registry
+  MONO_IOMAP=all MONO_REGISTRY_PATH=$root/registry
 exec env "ProgramFiles(x86)=$root/Program Files (x86)" mono "$exe" "$@"
