@@ -533,6 +533,7 @@ Module modMain
                 ' changes are then skipped.
                 Dim rkAUSettings As RegistryKey = GetAutoUpdateKey()
                 If rkAUSettings IsNot Nothing Then
+                    Dim rkWindowsUpdate As RegistryKey = rkAUSettings
                     ' When no policy sets AUOptions, the setting is written to
                     ' CurrentVersion\WindowsUpdate\Auto Update. Under policy, the listed entries
                     ' are removed and automatic updates are re-enabled in the AU subkey.
@@ -547,7 +548,9 @@ Module modMain
                                             "WUStatusServer",
                                             "DisableWindowsUpdateAccess"
                                            }
-                        RemoveSubKeyTrees(rkAUSettings, keysToRemove)
+                        For Each valueName In keysToRemove
+                            rkAUSettings.DeleteValue(valueName, False)
+                        Next
 
                         rkAUSettings = rkAUSettings.CreateSubKey("AU")
                         rkAUSettings.SetValue("NoAutoUpdate", 0)
@@ -559,6 +562,7 @@ Module modMain
                     ' the policy "AU".
                     rkAUSettings.SetValue("AUOptions", 2) 'Notify before Download 
                     rkAUSettings.Close()
+                    rkWindowsUpdate.Close()
 
                     Try
                         rkAUSettings = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Security Center")
@@ -619,7 +623,6 @@ Module modMain
                 Dim keysToRemove = {
                                     $"SYSTEM\CurrentControlSet\Control\SafeBoot\Network\{ServiceName}",
                                     "SYSTEM\CurrentControlSet\Control\SafeBoot\Network\LabVNC",
-                                    "SOFTWARE\Microsoft\Windows\CurrentVersion\Run\LabTech Tray Icon",
                                     "SYSTEM\CurrentControlSet\Control\SafeBoot\Network\tvnserver",
                                     "SOFTWARE\Sysinternals",
                                     "SOFTWARE\Wow6432Node\Sysinternals",
@@ -627,6 +630,11 @@ Module modMain
                                     "SOFTWARE\ORL"
                                    }
                 RemoveSubKeyTrees(localMchnRegKey, keysToRemove)
+            End Using
+
+            ' The tray's autostart entry is a value of the Run key.
+            Using runRegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
+                If runRegKey IsNot Nothing Then runRegKey.DeleteValue("LabTech Tray Icon", False)
             End Using
 
             Using tracingRegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Tracing\", True)
@@ -652,13 +660,14 @@ Module modMain
     ''' policy AU key has an AUOptions value, and that also sets SystemAdminManaged.
     ''' </summary>
     Private Function GetAutoUpdateKey() As RegistryKey
-        Dim auPolicyKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Policies\Microsoft\Windows\WindowsUpdate\AU", False)
-        If auPolicyKey IsNot Nothing AndAlso auPolicyKey.GetValue("AUOptions") IsNot Nothing Then
-            SystemAdminManaged = True
-            Return Registry.LocalMachine.OpenSubKey("SOFTWARE\Policies\Microsoft\Windows\WindowsUpdate", True)
-        Else
-            Return Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\WindowsUpdate", True)
-        End If
+        Using auPolicyKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Policies\Microsoft\Windows\WindowsUpdate\AU", False)
+            If auPolicyKey IsNot Nothing AndAlso auPolicyKey.GetValue("AUOptions") IsNot Nothing Then
+                SystemAdminManaged = True
+                Return Registry.LocalMachine.OpenSubKey("SOFTWARE\Policies\Microsoft\Windows\WindowsUpdate", True)
+            Else
+                Return Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\WindowsUpdate", True)
+            End If
+        End Using
     End Function
 
     ''' <summary>
@@ -667,7 +676,9 @@ Module modMain
     Private Sub RemoveSubKeyTrees(baseKey As RegistryKey, ParamArray subKeysToRemove As String())
         For Each subKey In subKeysToRemove
             Try
-                If baseKey.OpenSubKey(subKey) IsNot Nothing Then baseKey.DeleteSubKeyTree(subKey)
+                Using existingKey = baseKey.OpenSubKey(subKey)
+                    If existingKey IsNot Nothing Then baseKey.DeleteSubKeyTree(subKey)
+                End Using
             Catch ex As Exception
                 LogEvent($"Failed to delete SubKeyTree '{baseKey}\{subKey}': {ex.Message}")
             End Try

@@ -13,10 +13,11 @@ Public Class DefaultMachine
     ''' <summary>The default AddremoveGuid 3F460D4C-D217-46B4-80B6-B5ED50BD7CF5, packed as Windows Installer names it.</summary>
     Public Const Packed As String = "C4D064F3712D4B64086B5BDE05DBC75F"
     Public Const Tracing As String = "SOFTWARE\Microsoft\Tracing\"
+    Public Const RunKey As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Run"
     Public Shared ReadOnly RemovedKeys As String() = {
         "SYSTEM\CurrentControlSet\Control\SafeBoot\Network\LTService", "SYSTEM\CurrentControlSet\Control\SafeBoot\Network\LabVNC",
-        "SYSTEM\CurrentControlSet\Control\SafeBoot\Network\tvnserver", "SOFTWARE\Microsoft\Windows\CurrentVersion\Run\LabTech Tray Icon",
-        "SOFTWARE\Sysinternals", "SOFTWARE\Wow6432Node\Sysinternals", "SOFTWARE\UltraVNC", "SOFTWARE\ORL",
+        "SYSTEM\CurrentControlSet\Control\SafeBoot\Network\tvnserver", "SOFTWARE\Sysinternals",
+        "SOFTWARE\Wow6432Node\Sysinternals", "SOFTWARE\UltraVNC", "SOFTWARE\ORL",
         Tracing & "LabtechRemoteAgentAutoInstall_RASAPI32", Tracing & "LabtechRemoteAgentAutoInstall_RASMANCS", Tracing & "LTSVC_RASAPI32",
         Tracing & "LTSVC_RASMANCS", Tracing & "LTSvcMon_RASAPI32", Tracing & "LTSvcMon_RASMANCS"}
 
@@ -70,6 +71,7 @@ Public Class DefaultMachine
         AddKey("LocalMachine", "SOFTWARE\Microsoft\Windows\CurrentVersion\WindowsUpdate")
         AddKey("LocalMachine", "SOFTWARE\Microsoft\Security Center", "UpdatesDisableNotify", 1)
         AddKey("LocalMachine", "Software\Microsoft\Windows\CurrentVersion\Policies\Explorer", "HideSCAHealth", 1, "NoDrives", 0)
+        AddKey("LocalMachine", RunKey, "LabTech Tray Icon", "LTTray.exe", "Other", "other.exe")
         For Each key In RemovedKeys.Append(Tracing & "Other_RASAPI32")
             AddKey("LocalMachine", key)
         Next
@@ -194,5 +196,7 @@ Public Class DefaultMachineTests
             Assert.False(m.HasKey("LocalMachine", key), key)
         Next
         Assert.True(m.HasKey("LocalMachine", DefaultMachine.Tracing & "Other_RASAPI32"))
+        Assert.Null(m.Value("LocalMachine", DefaultMachine.RunKey, "LabTech Tray Icon"))
+        Assert.Equal("other.exe", m.Value("LocalMachine", DefaultMachine.RunKey, "Other"))
     End Sub
 End Class
