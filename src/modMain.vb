@@ -540,7 +540,7 @@ Module modMain
                     If Not SystemAdminManaged Then
                         rkAUSettings = rkAUSettings.CreateSubKey("Auto Update")
                     Else
-                        Dim keysToRemove = {
+                        Dim valuesToRemove = {
                                             "ElevateNonAdmins",
                                             "TargetGroup",
                                             "TargetGroupEnabled",
@@ -548,7 +548,7 @@ Module modMain
                                             "WUStatusServer",
                                             "DisableWindowsUpdateAccess"
                                            }
-                        For Each valueName In keysToRemove
+                        For Each valueName In valuesToRemove
                             rkAUSettings.DeleteValue(valueName, False)
                         Next
 
@@ -734,13 +734,13 @@ Module modMain
         Using regkey As RegistryKey = Registry.ClassesRoot.OpenSubKey("Installer\Products", True)
             Dim subKeyNames = regkey.GetSubKeyNames()
             For Each subKey In subKeyNames
-                Dim isLTClient As Boolean = False
+                Dim isRemoteAgent As Boolean = False
                 Dim msiName As String = Nothing
                 Try
                     Using subkeyD As RegistryKey = regkey.OpenSubKey(subKey)
                         Dim productName As String = subkeyD.GetValue("ProductName", String.Empty).ToString()
-                        isLTClient = RemoteAgentIdentifiers.Contains(productName)
-                        If isLTClient Then
+                        isRemoteAgent = RemoteAgentIdentifiers.Contains(productName)
+                        If isRemoteAgent Then
                             Dim packageCode As String = subkeyD.GetValue("PackageCode", String.Empty).ToString()
                             Using sourceList As RegistryKey = subkeyD.OpenSubKey("SourceList")
                                 Dim lastSource As String = sourceList.GetValue("LastUsedSource", String.Empty).ToString()
@@ -756,20 +756,20 @@ Module modMain
                 Catch
                 End Try
 
-                If isLTClient Then
+                If isRemoteAgent Then
                     Try
                         Using regkey2 As RegistryKey = Registry.ClassesRoot.OpenSubKey("Installer\UpgradeCodes", True)
                             Dim upgradeCodes = regkey2.GetSubKeyNames()
                             For Each upCode In upgradeCodes
-                                Dim hasSubKey As Boolean = False
+                                Dim listsProduct As Boolean = False
                                 Using regkey3 As RegistryKey = regkey2.OpenSubKey(upCode)
                                     Dim vn As New List(Of String)(regkey3.GetValueNames())
                                     ' An upgrade code lists its products as value names, so a
                                     ' match here means the entry points at the product being
                                     ' removed.
-                                    hasSubKey = vn.Contains(subKey)
+                                    listsProduct = vn.Contains(subKey)
                                 End Using
-                                If hasSubKey Then
+                                If listsProduct Then
                                     Try
                                         regkey2.DeleteSubKeyTree(upCode)
                                     Catch
@@ -798,12 +798,12 @@ Module modMain
                 ' HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Installer\UserData\S-1-5-18\Products\*\InstallProperties
                 Try
                     Using regkeySubKey2Products As RegistryKey = regKey2.OpenSubKey($"{subKey2}\Products", True)
-                        Dim ltsvcProductGuids = regkeySubKey2Products.GetSubKeyNames()
-                        For Each ltsvcProductGuid In ltsvcProductGuids
+                        Dim productGuids = regkeySubKey2Products.GetSubKeyNames()
+                        For Each productGuid In productGuids
                             Dim isLTSVC As Boolean = False
                             Try
-                                Using agentFolderReg As RegistryKey = regkeySubKey2Products.OpenSubKey($"{ltsvcProductGuid}\InstallProperties")
-                                    Dim displayName As String = agentFolderReg.GetValue("DisplayName", String.Empty).ToString()
+                                Using installPropertiesKey As RegistryKey = regkeySubKey2Products.OpenSubKey($"{productGuid}\InstallProperties")
+                                    Dim displayName As String = installPropertiesKey.GetValue("DisplayName", String.Empty).ToString()
                                     ' Unlike the Uninstall scans, this requires an exact,
                                     ' case-sensitive match.
                                     isLTSVC = RemoteAgentIdentifiers.Contains(displayName)
@@ -811,7 +811,7 @@ Module modMain
                             Catch : End Try
                             If isLTSVC Then
                                 Try
-                                    regkeySubKey2Products.DeleteSubKeyTree(ltsvcProductGuid)
+                                    regkeySubKey2Products.DeleteSubKeyTree(productGuid)
                                 Catch : End Try
                             End If
                         Next
@@ -875,8 +875,8 @@ Module modMain
     ''' </summary>
     Friend Function RunProcess(ByVal ProcessName As String, ByVal ProcessArgs As String) As Boolean
         Try
-            Dim Lp As Process = Process.Start(New ProcessStartInfo(ProcessName, ProcessArgs) With {.CreateNoWindow = True, .UseShellExecute = True, .WindowStyle = ProcessWindowStyle.Hidden})
-            Lp.WaitForExit()
+            Dim startedProcess As Process = Process.Start(New ProcessStartInfo(ProcessName, ProcessArgs) With {.CreateNoWindow = True, .UseShellExecute = True, .WindowStyle = ProcessWindowStyle.Hidden})
+            startedProcess.WaitForExit()
         Catch : End Try
         Return True
     End Function
@@ -1021,20 +1021,20 @@ Module modMain
             If Not String.IsNullOrEmpty(item) Then
                 Try
                     Dim msiName As String = String.Empty
-                    Dim localAppDataPath As String = String.Empty
+                    Dim commonAppDataPath As String = String.Empty
                     ' Vista and later keep Package Cache under ProgramData. Older systems keep it
                     ' under All Users\Application Data.
                     If ISVista() Then
-                        localAppDataPath = Environment.ExpandEnvironmentVariables("%programdata%")
-                        If String.IsNullOrEmpty(localAppDataPath) Then Continue For
+                        commonAppDataPath = Environment.ExpandEnvironmentVariables("%programdata%")
+                        If String.IsNullOrEmpty(commonAppDataPath) Then Continue For
                     Else
-                        localAppDataPath = Environment.ExpandEnvironmentVariables("%allusersprofile%")
-                        If String.IsNullOrEmpty(localAppDataPath) Then Continue For
-                        localAppDataPath = $"{localAppDataPath}\Application Data"
+                        commonAppDataPath = Environment.ExpandEnvironmentVariables("%allusersprofile%")
+                        If String.IsNullOrEmpty(commonAppDataPath) Then Continue For
+                        commonAppDataPath = $"{commonAppDataPath}\Application Data"
                     End If
 
-                    Dim InstallerPath As String() = Directory.GetDirectories($"{localAppDataPath.TrimEnd("\"c)}\Package Cache\", $"{item}*", SearchOption.TopDirectoryOnly)
-                    For Each installerPackagePath In InstallerPath
+                    Dim installerPaths As String() = Directory.GetDirectories($"{commonAppDataPath.TrimEnd("\"c)}\Package Cache\", $"{item}*", SearchOption.TopDirectoryOnly)
+                    For Each installerPackagePath In installerPaths
                         Try
                             LogEvent($"Deleting Cached Packaged:{item}. Path: {installerPackagePath}")
                             Directory.Delete(installerPackagePath, True)
