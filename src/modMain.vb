@@ -107,8 +107,7 @@ Module modMain
                 TrayPort = f.GetInteger("CUSTOM", "TrayPort", TrayPort)
                 VNCServiceName = f.GetString("CUSTOM", "VNCServiceName", VNCServiceName)
 
-                Dim uninstallKey As String = String.Empty
-                uninstallKey = f.GetString("Uninstall", "AddremoveGuid", uninstallKey)
+                Dim uninstallKey As String = f.GetString("Uninstall", "AddremoveGuid", String.Empty)
                 ' A non-empty AddremoveGuid replaces both default GUIDs rather than being added to
                 ' them.
                 If Not String.IsNullOrEmpty(uninstallKey) Then LTAddremoveGuids = New List(Of String) From {uninstallKey}
@@ -177,11 +176,11 @@ Module modMain
 
         If File.Exists(Environment.ExpandEnvironmentVariables($"{BasePath}\tvnserver.exe")) Then
             Try
-                RunProcess(Environment.ExpandEnvironmentVariables($"{BasePath}\tvnserver.exe"), Environment.ExpandEnvironmentVariables(" -stop -silent"))
+                RunProcess(Environment.ExpandEnvironmentVariables($"{BasePath}\tvnserver.exe"), " -stop -silent")
             Catch
             End Try
             Try
-                RunProcess(Environment.ExpandEnvironmentVariables($"{BasePath}\tvnserver.exe"), Environment.ExpandEnvironmentVariables(" -remove -silent"))
+                RunProcess(Environment.ExpandEnvironmentVariables($"{BasePath}\tvnserver.exe"), " -remove -silent")
             Catch
             End Try
         End If
@@ -581,7 +580,6 @@ Module modMain
                         LogEvent($"Failed to delete the value for hiding the Security Center Icon: {ex.Message}")
                     End Try
                 End If
-                rkAUSettings = Nothing
             Catch ex As Exception
                 LogEvent($"Failure altering Windows Update settings: {ex.Message}")
             End Try
@@ -732,8 +730,7 @@ Module modMain
     ''' </summary>
     Public Sub RemoveInstallerInfo(ByVal registryProductGuid As List(Of String))
         Using regkey As RegistryKey = Registry.ClassesRoot.OpenSubKey("Installer\Products", True)
-            Dim subKeyNames = regkey.GetSubKeyNames()
-            For Each subKey In subKeyNames
+            For Each subKey In regkey.GetSubKeyNames()
                 Dim isRemoteAgent As Boolean = False
                 Dim msiName As String = Nothing
                 Try
@@ -759,8 +756,7 @@ Module modMain
                 If isRemoteAgent Then
                     Try
                         Using regkey2 As RegistryKey = Registry.ClassesRoot.OpenSubKey("Installer\UpgradeCodes", True)
-                            Dim upgradeCodes = regkey2.GetSubKeyNames()
-                            For Each upCode In upgradeCodes
+                            For Each upCode In regkey2.GetSubKeyNames()
                                 Dim listsProduct As Boolean = False
                                 Using regkey3 As RegistryKey = regkey2.OpenSubKey(upCode)
                                     Dim vn As New List(Of String)(regkey3.GetValueNames())
@@ -798,8 +794,7 @@ Module modMain
                 ' HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Installer\UserData\S-1-5-18\Products\*\InstallProperties
                 Try
                     Using regkeySubKey2Products As RegistryKey = regKey2.OpenSubKey($"{subKey2}\Products", True)
-                        Dim productGuids = regkeySubKey2Products.GetSubKeyNames()
-                        For Each productGuid In productGuids
+                        For Each productGuid In regkeySubKey2Products.GetSubKeyNames()
                             Dim isLTSVC As Boolean = False
                             Try
                                 Using installPropertiesKey As RegistryKey = regkeySubKey2Products.OpenSubKey($"{productGuid}\InstallProperties")
@@ -820,12 +815,10 @@ Module modMain
 
                 Try
                     Using regkeySubKey2Components As RegistryKey = regKey2.OpenSubKey($"{subKey2}\Components", True)
-                        Dim componentsSubkeys = regkeySubKey2Components.GetSubKeyNames()
-                        For Each componentsSubkey In componentsSubkeys
-                            Using subkeyD As RegistryKey = regkeySubKey2Components.OpenSubKey($"{componentsSubkey}")
+                        For Each componentsSubkey In regkeySubKey2Components.GetSubKeyNames()
+                            Using subkeyD As RegistryKey = regkeySubKey2Components.OpenSubKey(componentsSubkey)
                                 Console.WriteLine("Checking key: " & componentsSubkey)
-                                Dim ValueNames = subkeyD.GetValueNames()
-                                For Each valueName In ValueNames
+                                For Each valueName In subkeyD.GetValueNames()
                                     ' Component value names are packed product codes. They are
                                     ' upper-cased before comparing, which is why the list passed
                                     ' in must be upper case.
@@ -844,12 +837,10 @@ Module modMain
 
         ' HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Installer\UpgradeCodes
         Using regKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Installer\UpgradeCodes", True)
-            Dim subKey3Names = regKey.GetSubKeyNames()
-            For Each subKey3 In subKey3Names
+            For Each subKey3 In regKey.GetSubKeyNames()
                 Dim removeKey3 = False
                 Using regKey3 As RegistryKey = regKey.OpenSubKey(subKey3, True)
-                    Dim ValueNames = regKey3.GetValueNames()
-                    For Each valueName In ValueNames
+                    For Each valueName In regKey3.GetValueNames()
                         If registryProductGuid.Contains(valueName.ToUpperInvariant()) Then
                             Try
                                 regKey3.DeleteValue(valueName)
@@ -890,7 +881,6 @@ Module modMain
             Dim sw As New StreamWriter(Environment.ExpandEnvironmentVariables("%Windir%\TEMP\LTErrors.txt"), True)
             sw.WriteLine([Assembly].GetExecutingAssembly().GetName().Name & "  v" & [Assembly].GetExecutingAssembly().GetName().Version.Major & "." & [Assembly].GetExecutingAssembly().GetName().Version.Minor & vbTab & " - " & Now & vbTab & " - " & message & ":::")
             sw.Close()
-            sw = Nothing
         Catch : End Try
     End Sub
 
@@ -1020,7 +1010,6 @@ Module modMain
         For Each item In Keys
             If Not String.IsNullOrEmpty(item) Then
                 Try
-                    Dim msiName As String = String.Empty
                     Dim commonAppDataPath As String = String.Empty
                     ' Vista and later keep Package Cache under ProgramData. Older systems keep it
                     ' under All Users\Application Data.
